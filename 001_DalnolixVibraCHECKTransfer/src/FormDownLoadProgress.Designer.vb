@@ -1,0 +1,124 @@
+Partial Class FormDownLoadProgress
+    Inherits System.Windows.Forms.Form
+
+    'Form overrides dispose to clean up the component list.
+    Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            If Not (components Is Nothing) Then
+                components.Dispose()
+            End If
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer. 
+    'Do not modify it using the code editor.
+    Private WithEvents B_Cancelar As System.Windows.Forms.Button
+    Private WithEvents PB_Porcentaje As System.Windows.Forms.ProgressBar
+    Private WithEvents P_Botones As System.Windows.Forms.Panel
+    Private WithEvents P_Button2 As System.Windows.Forms.Panel
+    Private WithEvents P_Button1 As System.Windows.Forms.Panel
+    Private WithEvents Timer As System.Windows.Forms.Timer
+    Private WithEvents L_Tiempo As System.Windows.Forms.Label
+    Private WithEvents L_Porcentaje As System.Windows.Forms.Label
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+        Me.components = New System.ComponentModel.Container()
+        Me.B_Cancelar = New System.Windows.Forms.Button()
+        Me.PB_Porcentaje = New System.Windows.Forms.ProgressBar()
+        Me.P_Botones = New System.Windows.Forms.Panel()
+        Me.P_Button2 = New System.Windows.Forms.Panel()
+        Me.P_Button1 = New System.Windows.Forms.Panel()
+        Me.Timer = New System.Windows.Forms.Timer(Me.components)
+        Me.L_Tiempo = New System.Windows.Forms.Label()
+        Me.L_Porcentaje = New System.Windows.Forms.Label()
+        Me.P_Botones.SuspendLayout()
+        Me.SuspendLayout()
+        '
+        'B_Cancelar
+        '
+        Me.B_Cancelar.Anchor = CType((System.Windows.Forms.AnchorStyles.Bottom Or System.Windows.Forms.AnchorStyles.Right), System.Windows.Forms.AnchorStyles)
+        Me.B_Cancelar.DialogResult = System.Windows.Forms.DialogResult.Cancel
+        Me.B_Cancelar.FlatStyle = System.Windows.Forms.FlatStyle.System
+        Me.B_Cancelar.Location = New System.Drawing.Point(296, 16)
+        Me.B_Cancelar.Name = "B_Cancelar"
+        Me.B_Cancelar.Size = New System.Drawing.Size(64, 24)
+        Me.B_Cancelar.TabIndex = 0
+        Me.B_Cancelar.Text = "Cancelar"
+        '
+        'PB_Porcentaje
+        '
+        Me.PB_Porcentaje.Location = New System.Drawing.Point(16, 16)
+        Me.PB_Porcentaje.Name = "PB_Porcentaje"
+        Me.PB_Porcentaje.Size = New System.Drawing.Size(336, 24)
+        Me.PB_Porcentaje.TabIndex = 0
+        '
+        'P_Botones
+        '
+        Me.P_Botones.Controls.Add(Me.B_Cancelar)
+        Me.P_Botones.Controls.Add(Me.P_Button2)
+        Me.P_Botones.Controls.Add(Me.P_Button1)
+        Me.P_Botones.Dock = System.Windows.Forms.DockStyle.Bottom
+        Me.P_Botones.Location = New System.Drawing.Point(0, 72)
+        Me.P_Botones.Name = "P_Botones"
+        Me.P_Botones.Size = New System.Drawing.Size(370, 48)
+        Me.P_Botones.TabIndex = 3
+        '
+        'P_Button2
+        '
+        Me.P_Button2.BackColor = System.Drawing.SystemColors.Window
+        Me.P_Button2.Dock = System.Windows.Forms.DockStyle.Top
+        Me.P_Button2.Location = New System.Drawing.Point(0, 1)
+        Me.P_Button2.Name = "P_Button2"
+        Me.P_Button2.Size = New System.Drawing.Size(370, 1)
+        Me.P_Button2.TabIndex = 1
+        '
+        'P_Button1
+        '
+        Me.P_Button1.BackColor = System.Drawing.SystemColors.ControlDark
+        Me.P_Button1.Dock = System.Windows.Forms.DockStyle.Top
+        Me.P_Button1.Location = New System.Drawing.Point(0, 0)
+        Me.P_Button1.Name = "P_Button1"
+        Me.P_Button1.Size = New System.Drawing.Size(370, 1)
+        Me.P_Button1.TabIndex = 2
+        '
+        'L_Tiempo
+        '
+        Me.L_Tiempo.Location = New System.Drawing.Point(264, 48)
+        Me.L_Tiempo.Name = "L_Tiempo"
+        Me.L_Tiempo.Size = New System.Drawing.Size(88, 16)
+        Me.L_Tiempo.TabIndex = 2
+        Me.L_Tiempo.TextAlign = System.Drawing.ContentAlignment.MiddleRight
+        '
+        'L_Porcentaje
+        '
+        Me.L_Porcentaje.Location = New System.Drawing.Point(16, 48)
+        Me.L_Porcentaje.Name = "L_Porcentaje"
+        Me.L_Porcentaje.Size = New System.Drawing.Size(88, 16)
+        Me.L_Porcentaje.TabIndex = 1
+        '
+        'FormDownLoadProgress
+        '
+        Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
+        Me.CancelButton = Me.B_Cancelar
+        Me.ClientSize = New System.Drawing.Size(370, 120)
+        Me.Controls.Add(Me.L_Porcentaje)
+        Me.Controls.Add(Me.L_Tiempo)
+        Me.Controls.Add(Me.P_Botones)
+        Me.Controls.Add(Me.PB_Porcentaje)
+        Me.FormBorderStyle = System.Windows.Forms.FormBorderStyle.FixedSingle
+        Me.MaximizeBox = False
+        Me.MinimizeBox = False
+        Me.Name = "FormDownLoadProgress"
+        Me.ShowInTaskbar = False
+        Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterScreen
+        Me.Text = "Cargando..."
+        Me.P_Botones.ResumeLayout(False)
+        Me.ResumeLayout(False)
+
+    End Sub
+
+End Class

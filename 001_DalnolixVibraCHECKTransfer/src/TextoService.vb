@@ -1,0 +1,13 @@
+Public Class TextoService
+
+    Public Shared Function NumeroDeSerieToString(ByVal Value As Integer) As String
+        ' Smaller values, negatives included, are returned without the dash.
+        If Value < 100000 Then Return Value.ToString
+        Dim prefijo, sufijo As Integer
+        sufijo = Value Mod 100000
+        ' Subtracting the suffix first makes the division exact, so CInt never rounds.
+        prefijo = CInt((Value - sufijo) / 100000)
+        Return prefijo.ToString("D4") & "-" & sufijo.ToString("D5")
+    End Function
+
+End Class
