@@ -86,13 +86,13 @@ Public Class FormDownLoadProgress
             Me.Activate()
             ' download finalizado
             Select Case Service.VCKService.DownLoadResultado()
-                Case Service.VCKService.EResult.InvalidFile
+                Case Service.VCKService.EResult.FileTypeErr
                     MsgBox("El archivo " + IO.Path.GetFileName(m_FileName) + " no es una archivo válido que se pueda enviar al VibraCHECK", MsgBoxStyle.OKOnly Or MsgBoxStyle.Information, "Transfer")
-                Case Service.VCKService.EResult.ErrorReadingFile
+                Case Service.VCKService.EResult.FileErr
                     MsgBox("No se pudo leer el archivo " + IO.Path.GetFileName(m_FileName), MsgBoxStyle.OKOnly Or MsgBoxStyle.Critical, "Transfer")
-                Case Service.VCKService.EResult.CommError
+                Case Service.VCKService.EResult.ComErr
                     MsgBox("No se pudo cargar el VibraCHECK," + Chr(13) + Chr(10) + "por problemas en la comunicación", MsgBoxStyle.OKOnly Or MsgBoxStyle.Critical, "Transfer")
-                Case Service.VCKService.EResult.Succesfull
+                Case Service.VCKService.EResult.OK
                     MsgBox("VibraCHECK cargado", MsgBoxStyle.OKOnly Or MsgBoxStyle.Information, "Transfer")
             End Select
             Me.Close()

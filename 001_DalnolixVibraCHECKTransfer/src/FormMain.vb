@@ -137,10 +137,10 @@ Public Class FormMain
         'Borar el VCK
         Select Case VCKService.FdrClearTest
 
-            Case VCKService.EResult.Error
+            Case VCKService.EResult.ComErr
                 MsgBox("No se pudo borrar el VibraCHECK por problemas de comunicación," + vbCrLf + "compruebe que el mismo esté conectado", MsgBoxStyle.Critical, "Transfer")
 
-            Case VCKService.EResult.Empty
+            Case VCKService.EResult.FdrEmpty
                 MsgBox("El VibraCHECK se encuantra vacio", MsgBoxStyle.Information, "Transfer")
 
             Case Else
@@ -150,11 +150,11 @@ Public Class FormMain
                 'Borar el VCK
                 Select Case VCKService.FdrErase
 
-                    Case VCKService.EResult.Error
+                    Case VCKService.EResult.ComErr
                         MsgBox("No se pudo borrar el VibraCHECK por problemas de comunicación," + vbCrLf + "compruebe que el mismo esté conectado", MsgBoxStyle.Critical, "Transfer")
 
                     ' Any other result from FdrErase shows no message.
-                    Case VCKService.EResult.Ok
+                    Case VCKService.EResult.OK
                         MsgBox("El VibraCHECK ha sido borrado", MsgBoxStyle.Information, "Transfer")
                 End Select
         End Select

@@ -93,20 +93,20 @@ Public Class FormUpLoadFdrProgress
             L_Detalle.Text = "Descarga Terminada"
 
             ' A cancelled download ends silently, with no message.
-            If VCKService.UpLoadFdrResultado() <> VCKService.EResult.Result_Cancel Then
+            If VCKService.UpLoadFdrResultado() <> VCKService.EResult.Cancel Then
                 Activate()
 
                 Select Case VCKService.UpLoadFdrResultado()
-                    Case VCKService.EResult.Result_InvRcvData
+                    Case VCKService.EResult.VersionErr
                         MsgBox("Instale la última versión del Transfer para poder descargar el VibraCHECK", MsgBoxStyle.Critical, "Transfer")
                         Exit Select
 
-                    Case VCKService.EResult.Result_CommFailure
+                    Case VCKService.EResult.ComErr
                         MsgBox("No se pudo completar la descarga del VibraCHECK," & vbNewLine & _
                                "por problemas en la comunicación", MsgBoxStyle.Critical, "Transfer")
                         Exit Select
 
-                    Case VCKService.EResult.Result_Success
+                    Case VCKService.EResult.OK
                         If VCKService.UpLoadFdrErrorCount = 0 Then
                             If VCKService.UpLoadFdrCount = 0 Then
                                 MsgBox("No hay archivos disponibles para descargar del VibraCHECK", MsgBoxStyle.Information, "Transfer")

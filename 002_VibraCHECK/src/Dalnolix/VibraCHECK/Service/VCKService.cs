@@ -1,4 +1,5 @@
 using System;
+using System.Threading;
 using Dalnolix.VibraCHECK.Entity;
 
 namespace Dalnolix.VibraCHECK.Service
@@ -58,6 +59,76 @@ namespace Dalnolix.VibraCHECK.Service
     public static event __Delegate_OnULFdrOdsInit OnULFdrOdsInit;
 
 
+
+    /// <summary>
+    /// Creates the service's events and the link's critical section and starts the connection
+    /// loop (VCKMotorThread) and the worker (VCKSrvMotorThread), each on a thread of its own.
+    /// </summary>
+    public static unsafe void Init()
+    {
+      Module.CreateFinishEvent();
+      Module.CreateSrvStartEvent();
+      Module.CreateSrvEndEvent();
+      Module.InitializeCriticalSection(Module.m_Enlace);
+      Module.m_DoMotor = true;
+      Thread motor = new Thread(() => Module.VCKMotorThread(null));
+      motor.IsBackground = true;
+      motor.Start();
+      Thread worker = new Thread(() => Module.VCKSrvMotorThread(null));
+      worker.IsBackground = true;
+      worker.Start();
+    }
+
+    /// <summary>
+    /// Sets the device clock to the PC's; Fecha follows it at once.
+    /// </summary>
+    public static void AjustarFecha()
+    {
+      Int32 segundos = Module.VckSegundos(System.DateTime.UtcNow);
+      if (Module.VckFechaAjustar(segundos))
+        Module.m_VckDate = segundos;
+    }
+
+    /// <summary>
+    /// Hands a job to the worker: False when not connected or when the worker is busy (taking the
+    /// end event marks it busy until the job ends).
+    /// </summary>
+    private static unsafe Boolean Iniciar(String Name, Int32 Function)
+    {
+      if (!Module.m_Conectado || Module.WaitForSingleObject(Module.m_VckSrvEndEvent, 0) != 0)
+        return false;
+      Module.Stringcpy(Module.m_VckFileName, Name, Module.MAX_PATH - 1);
+      Module.m_VckSrvFunction = Function;
+      Module.SetEvent(Module.m_VckSrvStrEvent);
+      return true;
+    }
+
+    public static Boolean DownLoadFromFile(String FileName)
+    {
+      Module.m_VckDLCancel = false;
+      return Iniciar(FileName, Module.vfCommDL);
+    }
+
+    public static Boolean UpLoadInitToFile(String FileName)
+    {
+      Module.m_VckULCancel = false;
+      return Iniciar(FileName, Module.vfCommUL);
+    }
+
+    public static Boolean UpLoadFdrInit(String Path)
+    {
+      Module.m_VckULFDRCancel = false;
+      return Iniciar(Path, Module.vfCommULFdr);
+    }
+
+    /// <summary>
+    /// The date the user gave, as the PC's local time: the running download adds its difference
+    /// from the device clock to every date it writes.
+    /// </summary>
+    public static void UpLoadFdrSetFecha(System.DateTime Fecha)
+    {
+      Module.m_FechaCorreccion = Module.VckSegundos(Fecha.ToUniversalTime()) - Module.m_VckDate;
+    }
 
     /// <summary>
     /// This only clears Module.m_DoMotor. It does not wait for any running work to stop.
@@ -237,6 +308,71 @@ namespace Dalnolix.VibraCHECK.Service
     internal static void RaiseOnDisconnected()
     {
       raise_OnDisconnected();
+    }
+
+    internal static void RaiseOnDLProgress(Int32 Value)
+    {
+      raise_OnDLProgress(Value);
+    }
+
+    internal static void RaiseOnDLFinish()
+    {
+      raise_OnDLFinish();
+    }
+
+    internal static void RaiseOnULProgress(Int32 Value)
+    {
+      raise_OnULProgress(Value);
+    }
+
+    internal static void RaiseOnULFinish()
+    {
+      raise_OnULFinish();
+    }
+
+    internal static void RaiseOnULFechayHoraError()
+    {
+      raise_OnULFechayHoraError();
+    }
+
+    internal static void RaiseOnULValoresFinish()
+    {
+      raise_OnULValoresFinish();
+    }
+
+    internal static void RaiseOnULAnalisisInit(Int32 AnlIdx, Int32 AnlCant)
+    {
+      raise_OnULAnalisisInit(AnlIdx, AnlCant);
+    }
+
+    internal static void RaiseOnULFdrProgress(Int32 Value)
+    {
+      raise_OnULFdrProgress(Value);
+    }
+
+    internal static void RaiseOnULFdrFinish()
+    {
+      raise_OnULFdrFinish();
+    }
+
+    internal static void RaiseOnULFdrFechayHoraError()
+    {
+      raise_OnULFdrFechayHoraError();
+    }
+
+    internal static void RaiseOnULFdrAnalisisInit(Int32 AnlIdx, Int32 AnlCant)
+    {
+      raise_OnULFdrAnalisisInit(AnlIdx, AnlCant);
+    }
+
+    internal static void RaiseOnULFdrTendenciasInit()
+    {
+      raise_OnULFdrTendenciasInit();
+    }
+
+    internal static void RaiseOnULFdrOdsInit(Int32 EnyIdx, Int32 MedCant)
+    {
+      raise_OnULFdrOdsInit(EnyIdx, MedCant);
     }
 
     protected static void raise_OnConnected()
