@@ -9,6 +9,7 @@
  * exists. It answers the frames of DESIGN.md ('R', 'W', 'T', 'S', big-endian, ended by the 16-bit
  * sum of the bytes before it) at the speed FT_SetBaudRate set, 10 bits a byte.
  */
+#include <dlfcn.h>
 #include <math.h>
 #include <pthread.h>
 #include <stdint.h>
@@ -49,29 +50,55 @@ int SetEvent(void *handle)
 #define INFINITE 0xFFFFFFFFu
 #define WAIT_OBJECT_0 0u
 #define WAIT_TIMEOUT 0x102u
+#define WAIT_FAILED 0xFFFFFFFFu
+
+static void add_ms(struct timespec *t, uint32_t ms)
+{
+    t->tv_sec += ms / 1000;
+    t->tv_nsec += (long)(ms % 1000) * 1000000L;
+    if (t->tv_nsec >= 1000000000L) {
+        t->tv_sec++;
+        t->tv_nsec -= 1000000000L;
+    }
+}
+
+/*
+ * Windows ends a process's threads when it exits; Mono instead waits for every thread to leave
+ * native code. An endless wait therefore looks, every 100 ms, whether the runtime is shutting
+ * down, and then fails (WAIT_FAILED), which ends the waiting thread's loop.
+ */
+static int host_exiting(void)
+{
+    static int (*shutting_down)(void);
+    if (shutting_down == NULL)
+        shutting_down = (int (*)(void))dlsym(RTLD_DEFAULT, "mono_runtime_is_shutting_down");
+    return shutting_down != NULL && shutting_down();
+}
 
 uint32_t WaitForSingleObject(void *handle, uint32_t ms)
 {
     event_t *e = handle;
-    struct timespec until;
-    int rc = 0, signalled;
+    struct timespec until, slice;
+    int signalled, exiting = 0;
 
     clock_gettime(CLOCK_REALTIME, &until);
-    until.tv_sec += ms / 1000;
-    until.tv_nsec += (long)(ms % 1000) * 1000000L;
-    if (until.tv_nsec >= 1000000000L) {
-        until.tv_sec++;
-        until.tv_nsec -= 1000000000L;
-    }
+    add_ms(&until, ms);
     pthread_mutex_lock(&e->lock);
-    while (!e->set && rc == 0)
-        rc = ms == INFINITE ? pthread_cond_wait(&e->cond, &e->lock)
-                            : pthread_cond_timedwait(&e->cond, &e->lock, &until);
+    while (!e->set && !exiting) {
+        if (ms == INFINITE) {
+            clock_gettime(CLOCK_REALTIME, &slice);
+            add_ms(&slice, 100);
+            pthread_cond_timedwait(&e->cond, &e->lock, &slice);
+            exiting = !e->set && host_exiting();
+        } else if (pthread_cond_timedwait(&e->cond, &e->lock, &until) != 0) {
+            break;
+        }
+    }
     signalled = e->set;
     if (signalled && !e->manual)
         e->set = 0;
     pthread_mutex_unlock(&e->lock);
-    return signalled ? WAIT_OBJECT_0 : WAIT_TIMEOUT;
+    return signalled ? WAIT_OBJECT_0 : exiting ? WAIT_FAILED : WAIT_TIMEOUT;
 }
 
 uint32_t SignalObjectAndWait(void *to_signal, void *to_wait, uint32_t ms, int alertable)

@@ -906,7 +906,6 @@ internal partial class Module
         var tipos = new List<byte>();
         var cuerpos = new List<byte[]>();
         var aceptados = new List<bool[]>();
-        strRegistroAnalisis ra;
         for (int e = 0; e < entradas; e++)
         {
             result = VckMover(false, addr, cabecera, 1);
