@@ -30,9 +30,7 @@ namespace Dalnolix.VibraCHECK.Tests
       VCKService.OnULAnalisisInit += onAnalisis;
       try
       {
-        Esperar(() => VCKService.UpLoadInitToFile(archivo));
-        Assert.True(fin.WaitOne(20000));
-        return VCKService.UpLoadResultado();
+        return Correr(() => VCKService.UpLoadInitToFile(archivo), fin, VCKService.UpLoadResultado);
       }
       finally
       {

@@ -86,6 +86,17 @@ namespace Dalnolix.VibraCHECK.Tests
       Esperar(() => !VCKService.Conectado);
     }
 
+    /// <summary>
+    /// Starts a job as soon as the worker takes it (once it has signalled the end of the last
+    /// one) and waits for the job's finish event.
+    /// </summary>
+    public static VCKService.EResult Correr(Func<bool> iniciar, WaitHandle fin, Func<VCKService.EResult> resultado)
+    {
+      Esperar(iniciar);
+      Assert.True(fin.WaitOne(20000));
+      return resultado();
+    }
+
     public static void Esperar(Func<bool> condicion, int ms = 5000)
     {
       var reloj = Stopwatch.StartNew();

@@ -32,10 +32,7 @@ namespace Dalnolix.VibraCHECK.Tests
       VCKService.OnDLProgress += onProgreso;
       try
       {
-        // The worker takes a new job once it has signalled the end of the last one.
-        Esperar(() => VCKService.DownLoadFromFile(archivo));
-        Assert.True(fin.WaitOne(20000));
-        return VCKService.DownLoadResultado();
+        return Correr(() => VCKService.DownLoadFromFile(archivo), fin, VCKService.DownLoadResultado);
       }
       finally
       {

@@ -33,9 +33,7 @@ namespace Dalnolix.VibraCHECK.Tests
       VCKService.OnULFdrOdsInit += onOds;
       try
       {
-        Esperar(() => VCKService.UpLoadFdrInit(carpeta));
-        Assert.True(fin.WaitOne(20000));
-        return VCKService.UpLoadFdrResultado();
+        return Correr(() => VCKService.UpLoadFdrInit(carpeta), fin, VCKService.UpLoadFdrResultado);
       }
       finally
       {
