@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using Dalnolix.VibraCHECK.Service;
 using Xunit;
 using static Dalnolix.VibraCHECK.Tests.Dispositivo;
@@ -31,6 +32,17 @@ namespace Dalnolix.VibraCHECK.Tests
       {
         VCKService.OnConnected -= onC;
         VCKService.OnDisconnected -= onD;
+      }
+    }
+
+    [Fact]
+    public unsafe void AFrameSumCoversAllButItsOwnTwoBytesAndWraps()
+    {
+      byte[] frame = Enumerable.Repeat((byte)0xFF, 300).ToArray();
+      fixed (byte* p = frame)
+      {
+        Assert.Equal(298 * 255 % 65536, Module.CheckSum(p, 300));
+        Assert.Equal(0, Module.CheckSum(p, 2));
       }
     }
 
