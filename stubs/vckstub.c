@@ -324,16 +324,6 @@ uint32_t FT_SetDataCharacteristics(void *handle, uint8_t bits, uint8_t stop, uin
     return d != NULL && d->open ? FT_OK : FT_INVALID_HANDLE;
 }
 
-uint32_t FT_SetLatencyTimer(void *handle, uint8_t ms)
-{
-    return FT_SetDataCharacteristics(handle, 0, 0, 0);
-}
-
-uint32_t FT_SetUSBParameters(void *handle, uint32_t in_size, uint32_t out_size)
-{
-    return FT_SetDataCharacteristics(handle, 0, 0, 0);
-}
-
 uint32_t FT_Write(void *handle, void *buffer, uint32_t size, uint32_t *written)
 {
     device_t *d = handle;

@@ -115,11 +115,9 @@ internal partial class Module
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
     public static extern void Sleep(uint p0);
-    [DllImport("ftd2xx.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
     public static extern unsafe uint FT_SetUSBParameters(void* p0, uint p1, uint p2);
-    [DllImport("ftd2xx.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
     public static extern unsafe uint FT_SetLatencyTimer(void* p0, byte p1);
@@ -819,7 +817,7 @@ internal partial class Module
                 }
                 else
                     continue;
-                if (!medido || (valor + 1) * sizeof(strRegistroAnalisis) > VCK_ANL_SIZE)
+                if (!medido || valor < 0 || (valor + 1) * sizeof(strRegistroAnalisis) > VCK_ANL_SIZE)
                     continue;
                 bool accepted = false;
                 result = VckRegistro(VCK_ANL + valor * sizeof(strRegistroAnalisis), VCK_ANL_SIZE, &ra, ref accepted, ref samples);
