@@ -64,16 +64,25 @@ Public Class FormDownLoadProgress
     End Sub
 
     Private Sub FormDownLoadProgress_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
+        Dim s_Preguntar As Boolean
         SyncLock m_CloseLock
-            ' While a transfer runs, closing is always refused; answering Yes only requests
-            ' cancellation, and the timer closes the form once the finish is flagged.
-            If m_DownLoadFinish = False Then
-                e.Cancel = True
-                If MsgBox("¿Desea cancelar la carga del VibraCHECK?", MsgBoxStyle.YesNo, "Transfer") = MsgBoxResult.Yes Then
-                    Service.VCKService.DownLoadCancel()
-                End If
-            End If
+            s_Preguntar = Not m_DownLoadFinish
         End SyncLock
+        ' While a transfer runs, closing is always refused; answering Yes only requests
+        ' cancellation, and the timer closes the form once the finish is flagged. The question is
+        ' asked outside the lock, so the finish handler never waits for the answer, and with the
+        ' timer stopped, so a finish meanwhile is acted on once it is answered.
+        If s_Preguntar Then
+            e.Cancel = True
+            Timer.Stop()
+            If MsgBox("¿Desea cancelar la carga del VibraCHECK?", MsgBoxStyle.YesNo, "Transfer") = MsgBoxResult.Yes Then
+                Service.VCKService.DownLoadCancel()
+            End If
+            Timer.Start()
+        ElseIf Timer.Enabled Then
+            ' Finished, but the timer has not shown the result yet: it does, then closes the form.
+            e.Cancel = True
+        End If
     End Sub
 
 #End Region
@@ -117,6 +126,11 @@ Public Class FormDownLoadProgress
     ''' The value is clamped to 0..100 because assigning a value outside the bar's range throws.
     ''' </summary>
     Private Sub VCKService_OnDLProgress(ByVal Value As Integer)
+        ' Raised on the service's thread: the controls are set on the form's own.
+        If InvokeRequired Then
+            Invoke(New Service.VCKService.__Delegate_OnDLProgress(AddressOf VCKService_OnDLProgress), Value)
+            Return
+        End If
         If Value < 0 Then
             PB_Porcentaje.Value = 0
         ElseIf Value > 100 Then

@@ -67,6 +67,7 @@ Public Class FormMain
             'Permite setear la hora y las unidades del vck
             Dim ofrmVck As New FormVck
             ofrmVck.ShowDialog()
+            ofrmVck.Dispose()
         End If
     End Sub
 
@@ -74,6 +75,7 @@ Public Class FormMain
         'Permite setear la hora y las unidades del vck
         Dim ofrmVck As New FormVck
         ofrmVck.ShowDialog()
+        ofrmVck.Dispose()
     End Sub
 
     Private Sub B_VCK_Cargar_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles B_VCK_Cargar.Click
@@ -99,6 +101,7 @@ Public Class FormMain
 
             Dim ofrmDownLoad As New FormDownLoadProgress(Me.OpenFileDialog.FileName)
             ofrmDownLoad.ShowDialog()
+            ofrmDownLoad.Dispose()
         End If
     End Sub
 
@@ -110,6 +113,7 @@ Public Class FormMain
             End If
             Dim ofrmUpLoad As New FormUpLoadProgress(Me.SaveFileDialog.FileName)
             ofrmUpLoad.ShowDialog()
+            ofrmUpLoad.Dispose()
         End If
     End Sub
 
@@ -126,6 +130,7 @@ Public Class FormMain
 
             Dim ofrmUpLoad As New FormUpLoadFdrProgress(Me.FolderBrowserDialog.SelectedPath)
             ofrmUpLoad.ShowDialog()
+            ofrmUpLoad.Dispose()
         End If
     End Sub
 

@@ -64,16 +64,26 @@ Public Class FormUpLoadFdrProgress
 
     Private Sub FormUpLoadFdrProgress_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
 
+        Dim Preguntar As Boolean
         SyncLock m_CloseLock
-            If Not m_UpLoadFdrFinish Then
-                ' While the download runs, the form never closes here. A Yes only asks the service
-                ' to cancel, and the form closes from Timer_Tick once the finish callback arrives.
-                e.Cancel = True
-                If MsgBox("¿Desea cancelar la descarga?", MsgBoxStyle.YesNo, "Transfer") = MsgBoxResult.Yes Then
-                    VCKService.UpLoadFdrCancel()
-                End If
-            End If
+            Preguntar = Not m_UpLoadFdrFinish
         End SyncLock
+
+        ' While the download runs, the form never closes here. A Yes only asks the service to
+        ' cancel, and the form closes from Timer_Tick once the finish callback arrives. The question
+        ' is asked outside the lock, so the finish callback never waits for the answer, and with the
+        ' timer stopped, so a finish meanwhile is acted on once it is answered.
+        If Preguntar Then
+            e.Cancel = True
+            Timer.Stop()
+            If MsgBox("¿Desea cancelar la descarga?", MsgBoxStyle.YesNo, "Transfer") = MsgBoxResult.Yes Then
+                VCKService.UpLoadFdrCancel()
+            End If
+            Timer.Start()
+        ElseIf Timer.Enabled Then
+            ' Finished, but Timer_Tick has not shown the result yet: it does, then closes the form.
+            e.Cancel = True
+        End If
 
     End Sub
 
@@ -155,6 +165,7 @@ Public Class FormUpLoadFdrProgress
             Else
                 m_FyHUpLoad = False
             End If
+            Form.Dispose()
             m_FyHEvent.Set()
 
         Else
@@ -196,6 +207,12 @@ Public Class FormUpLoadFdrProgress
 
     Private Sub VCKService_OnULFdrProgress(ByVal Value As Integer)
 
+        ' Raised on the service's thread: the controls are set on the form's own.
+        If InvokeRequired Then
+            Invoke(New VCKService.__Delegate_OnULFdrProgress(AddressOf VCKService_OnULFdrProgress), Value)
+            Exit Sub
+        End If
+
         'Establece el Valor en el control
         If Value < 0 Then
             ' ProgressBar throws outside its 0..100 range, so service values are clamped first.
@@ -223,17 +240,32 @@ Public Class FormUpLoadFdrProgress
 
     Private Sub VCKService_OnULFdrAnalisisInit(ByVal AnlIdx As Integer, ByVal AnlCant As Integer)
 
+        If InvokeRequired Then
+            Invoke(New VCKService.__Delegate_OnULFdrAnalisisInit(AddressOf VCKService_OnULFdrAnalisisInit), AnlIdx, AnlCant)
+            Exit Sub
+        End If
+
         L_Detalle.Text = "Descargando Análisis " & AnlIdx.ToString & " de " & AnlCant.ToString
 
     End Sub
 
     Private Sub VCKService_OnULFdrTendenciasInit()
 
+        If InvokeRequired Then
+            Invoke(New VCKService.__Delegate_OnULFdrTendenciasInit(AddressOf VCKService_OnULFdrTendenciasInit))
+            Exit Sub
+        End If
+
         L_Detalle.Text = "Descargando Tendencias"
 
     End Sub
 
     Private Sub VCKService_OnULFdrOdsInit(ByVal OdsIdx As Integer, ByVal CantMed As Integer)
+
+        If InvokeRequired Then
+            Invoke(New VCKService.__Delegate_OnULFdrOdsInit(AddressOf VCKService_OnULFdrOdsInit), OdsIdx, CantMed)
+            Exit Sub
+        End If
 
         L_Detalle.Text = "Descargando Ensayo ODS #" & OdsIdx.ToString & _
                          " (" & CantMed.ToString & " mediciones)"

@@ -87,19 +87,30 @@ Public Class FormUpLoadProgress
 
     Private Sub FormUpLoadProgress_Closing(ByVal sender As Object, ByVal e As CancelEventArgs) Handles MyBase.Closing
 
+        Dim preguntar As Boolean
         SyncLock (m_CloseLock)
-            If (Not m_UpLoadFinish) Then
-
-                ' While the upload runs, closing is always refused. Answering Yes only requests a
-                ' cancel, and OnULFinish later lets Timer_Tick close the form or leave it open.
-                e.Cancel = True
-
-                If (MsgBox("¿Desea cancelar la descarga?", MsgBoxStyle.YesNo, "Transfer") = MsgBoxResult.Yes) Then
-                    Dalnolix.VibraCHECK.Service.VCKService.UpLoadCancel()
-                End If
-
-            End If
+            preguntar = Not m_UpLoadFinish
         End SyncLock
+
+        If (preguntar) Then
+
+            ' While the upload runs, closing is always refused. Answering Yes only requests a
+            ' cancel, and OnULFinish later lets Timer_Tick close the form or leave it open. The
+            ' question is asked outside the lock, so OnULFinish never waits for the answer, and with
+            ' the timer stopped, so a finish meanwhile is acted on once it is answered.
+            e.Cancel = True
+            Me.Timer.Stop()
+
+            If (MsgBox("¿Desea cancelar la descarga?", MsgBoxStyle.YesNo, "Transfer") = MsgBoxResult.Yes) Then
+                Dalnolix.VibraCHECK.Service.VCKService.UpLoadCancel()
+            End If
+
+            Me.Timer.Start()
+
+        ElseIf (Me.Timer.Enabled) Then
+            ' Finished, but Timer_Tick has not shown the result yet: it does that first.
+            e.Cancel = True
+        End If
 
     End Sub
 
@@ -114,6 +125,7 @@ Public Class FormUpLoadProgress
     Private Sub B_Detalle_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles B_Detalle.Click
         Dim Form As Form = New FormUpLoadDetalle()
         Form.ShowDialog()
+        Form.Dispose()
     End Sub
 
 #End Region
@@ -163,6 +175,7 @@ Public Class FormUpLoadProgress
             Else
                 m_FyHUpLoad = False
             End If
+            Form.Dispose()
 
             ' Aviso que termine de actualizar la fecha o que decidi cancelar
             m_FyHEvent.Set()
@@ -208,6 +221,12 @@ Public Class FormUpLoadProgress
 
     Private Sub VCKService_OnULProgress(ByVal Value As Integer)
 
+        ' Raised on the service's thread: the controls are set on the form's own.
+        If (Me.InvokeRequired) Then
+            Me.Invoke(New Dalnolix.VibraCHECK.Service.VCKService.__Delegate_OnULProgress(AddressOf Me.VCKService_OnULProgress), Value)
+            Return
+        End If
+
         ' ProgressBar.Value throws outside Minimum..Maximum (0..100 here), so out-of-range values
         ' are clamped.
         If (Value < 0) Then
@@ -234,6 +253,10 @@ Public Class FormUpLoadProgress
     End Sub
 
     Private Sub VCKService_OnULAnalisisInit(ByVal AnlIdx As Integer, ByVal AnlCant As Integer)
+        If (Me.InvokeRequired) Then
+            Me.Invoke(New Dalnolix.VibraCHECK.Service.VCKService.__Delegate_OnULAnalisisInit(AddressOf Me.VCKService_OnULAnalisisInit), AnlIdx, AnlCant)
+            Return
+        End If
         Me.L_Detalle.Text = "Descargando Análisis " + AnlIdx.ToString + " de " + AnlCant.ToString
     End Sub
 

@@ -183,4 +183,121 @@ Public Class FormMainTests
         Assert.Equal("9876-54321", TextoService.NumeroDeSerieToString(987654321))
     End Sub
 
+    ''' <summary>The sample device image, its clock set to the PC's.</summary>
+    Private Shared Sub EnchufarMuestra()
+        Dim m() As Byte = File.ReadAllBytes("sample.vck")
+        Array.Clear(m, &H16, 4)
+        File.WriteAllBytes(Imagen, m)
+    End Sub
+
+    Private Shared Fuera As Integer
+
+    ''' <summary>
+    ''' Shows a progress form over FormMain as its buttons do; the texts the named labels take are
+    ''' listed, and Fuera counts those set off the form's thread.
+    ''' </summary>
+    Private Shared Function Mostrar(ByVal main As FormMain, ByVal progreso As Form, ByVal ParamArray etiquetas() As String) As List(Of String)
+        Dim textos As New List(Of String)
+        Fuera = 0
+        main.BeginInvoke(New MethodInvoker(Sub()
+                                               For Each nombre As String In etiquetas
+                                                   Dim etiqueta As Label = Control(Of Label)(progreso, nombre)
+                                                   AddHandler etiqueta.TextChanged, Sub()
+                                                                                         If etiqueta.InvokeRequired Then Interlocked.Increment(Fuera)
+                                                                                         SyncLock textos
+                                                                                             textos.Add(etiqueta.Text)
+                                                                                         End SyncLock
+                                                                                     End Sub
+                                               Next
+                                               progreso.ShowDialog()
+                                           End Sub))
+        Esperar(Function() Ui(main, Function() progreso.Visible))
+        Return textos
+    End Function
+
+    ''' <summary>Waits for a message box to show.</summary>
+    Private Shared Function Caja(ByVal main As FormMain) As Form
+        Dim abierta As Form = Nothing
+        Esperar(Function()
+                    abierta = Ui(main, Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm" AndAlso f.Visible))
+                    Return abierta IsNot Nothing
+                End Function, 15000)
+        Return abierta
+    End Function
+
+    ''' <summary>Presses a message box's button and waits for it to go.</summary>
+    Private Shared Sub Responder(ByVal main As FormMain, ByVal caja As Form, ByVal boton As String)
+        caja.Invoke(New MethodInvoker(Sub() caja.Controls.OfType(Of Button)().First(Function(b) b.Text = boton).PerformClick()))
+        Esperar(Function() Ui(main, Function() Not caja.Visible))
+    End Sub
+
+    <Fact>
+    Public Sub SendingARouteNeverHoldsItsFinishWhileTheCancelQuestionIsOpen()
+        Dim main As FormMain = Abrir()
+        EnchufarMuestra()
+        Try
+            Esperar(Function() Conectado(main))
+            Dim progreso As Form = Ui(main, Function() New FormDownLoadProgress(Path.GetFullPath("ruta.VCR")))
+            Dim textos As List(Of String) = Mostrar(main, progreso, "L_Porcentaje")
+            Dim terminado As New ManualResetEvent(False)
+            Dim alTerminar As VCKService.__Delegate_OnDLFinish = Sub() terminado.Set()
+            AddHandler VCKService.OnDLFinish, alTerminar
+            main.BeginInvoke(New MethodInvoker(AddressOf Control(Of Button)(progreso, "B_Cancelar").PerformClick))
+            Dim pregunta As Form = Caja(main)
+            Dim sinEsperar As Boolean = terminado.WaitOne(10000)
+            RemoveHandler VCKService.OnDLFinish, alTerminar
+            Responder(main, pregunta, "No")
+            Responder(main, Caja(main), "OK")
+            Esperar(Function() progreso.IsDisposed OrElse Not Ui(main, Function() progreso.Visible))
+            Assert.True(sinEsperar)
+            Assert.Equal(VCKService.EResult.OK, VCKService.DownLoadResultado())
+            Assert.Contains("100%", textos)
+            Assert.Equal(0, Fuera)
+        Finally
+            Cerrar(main)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DownloadingTheRouteShowsItsStepsOnTheFormsThread()
+        Dim main As FormMain = Abrir()
+        EnchufarMuestra()
+        Dim archivo As String = Imagen & ".VCD"
+        Try
+            Esperar(Function() Conectado(main))
+            Dim progreso As Form = Ui(main, Function() New FormUpLoadProgress(archivo))
+            Dim textos As List(Of String) = Mostrar(main, progreso, "L_Detalle", "L_Porcentaje")
+            Responder(main, Caja(main), "OK")
+            main.Invoke(New MethodInvoker(AddressOf Control(Of Button)(progreso, "B_Cancelar").PerformClick))
+            Esperar(Function() Not Ui(main, Function() progreso.Visible))
+            Assert.Equal(VCKService.EResult.OK, VCKService.UpLoadResultado())
+            Assert.True(File.Exists(archivo))
+            Assert.Contains("Descargando Análisis 3 de 3", textos)
+            Assert.Equal(0, Fuera)
+        Finally
+            File.Delete(archivo)
+            Cerrar(main)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DownloadingTheRecorderShowsItsStepsOnTheFormsThread()
+        Dim main As FormMain = Abrir()
+        EnchufarMuestra()
+        Dim carpeta As String = Directory.CreateDirectory(Imagen & ".fdr").FullName
+        Try
+            Esperar(Function() Conectado(main))
+            Dim progreso As Form = Ui(main, Function() New FormUpLoadFdrProgress(carpeta))
+            Dim textos As List(Of String) = Mostrar(main, progreso, "L_Detalle", "L_Porcentaje")
+            Responder(main, Caja(main), "OK")
+            Esperar(Function() Not Ui(main, Function() progreso.Visible))
+            Assert.Equal(4, Directory.GetFiles(carpeta).Length)
+            Assert.Contains("Descargando Ensayo ODS #1 (3 mediciones)", textos)
+            Assert.Equal(0, Fuera)
+        Finally
+            Directory.Delete(carpeta, True)
+            Cerrar(main)
+        End Try
+    End Sub
+
 End Class
