@@ -25,87 +25,87 @@ internal partial class Module
     [DllImport("msvcrt.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe sbyte* strncpy(sbyte* p0, sbyte* p1, uint p2);
+    public static extern unsafe sbyte* strncpy(sbyte* dest, sbyte* src, uint count);
     [DllImport("ftd2xx.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe uint FT_Read(void* p0, void* p1, uint p2, uint* p3);
+    public static extern unsafe uint FT_Read(void* ftHandle, void* buffer, uint bytesToRead, uint* bytesReturned);
     [DllImport("ftd2xx.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe uint FT_Write(void* p0, void* p1, uint p2, uint* p3);
+    public static extern unsafe uint FT_Write(void* ftHandle, void* buffer, uint bytesToWrite, uint* bytesWritten);
     [DllImport("kernel32.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe void LeaveCriticalSection(_RTL_CRITICAL_SECTION* p0);
+    public static extern unsafe void LeaveCriticalSection(_RTL_CRITICAL_SECTION* criticalSection);
     [DllImport("kernel32.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe void EnterCriticalSection(_RTL_CRITICAL_SECTION* p0);
+    public static extern unsafe void EnterCriticalSection(_RTL_CRITICAL_SECTION* criticalSection);
     [DllImport("msvcrt.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe int fclose(_iobuf* p0);
+    public static extern unsafe int fclose(_iobuf* stream);
     [DllImport("msvcrt.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe uint fwrite(void* p0, uint p1, uint p2, _iobuf* p3);
+    public static extern unsafe uint fwrite(void* buffer, uint size, uint count, _iobuf* stream);
     [DllImport("msvcrt.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe _iobuf* fopen(sbyte* p0, sbyte* p1);
+    public static extern unsafe _iobuf* fopen(sbyte* filename, sbyte* mode);
     [DllImport("msvcrt.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern int _finite(double p0);
+    public static extern int _finite(double x);
     [DllImport("kernel32.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe int SetEvent(void* p0);
+    public static extern unsafe int SetEvent(void* hEvent);
     [DllImport("kernel32.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe uint WaitForSingleObject(void* p0, uint p1);
+    public static extern unsafe uint WaitForSingleObject(void* hHandle, uint milliseconds);
     [DllImport("kernel32.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern void Sleep(uint p0);
+    public static extern void Sleep(uint milliseconds);
     [DllImport("ftd2xx.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe uint FT_SetTimeouts(void* p0, uint p1, uint p2);
+    public static extern unsafe uint FT_SetTimeouts(void* ftHandle, uint readTimeout, uint writeTimeout);
     [DllImport("ftd2xx.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe uint FT_SetDataCharacteristics(void* p0, byte p1, byte p2, byte p3);
+    public static extern unsafe uint FT_SetDataCharacteristics(void* ftHandle, byte wordLength, byte stopBits, byte parity);
     [DllImport("ftd2xx.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe uint FT_Close(void* p0);
+    public static extern unsafe uint FT_Close(void* ftHandle);
     [DllImport("ftd2xx.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe uint FT_SetBaudRate(void* p0, uint p1);
+    public static extern unsafe uint FT_SetBaudRate(void* ftHandle, uint baudRate);
     [DllImport("ftd2xx.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe uint FT_Open(int p0, void** p1);
+    public static extern unsafe uint FT_Open(int deviceNumber, void** ftHandle);
     [DllImport("msvcrt.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe uint fread(void* p0, uint p1, uint p2, _iobuf* p3);
+    public static extern unsafe uint fread(void* buffer, uint size, uint count, _iobuf* stream);
     [DllImport("kernel32.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe uint SignalObjectAndWait(void* p0, void* p1, uint p2, int p3);
+    public static extern unsafe uint SignalObjectAndWait(void* hObjectToSignal, void* hObjectToWaitOn, uint milliseconds, int alertable);
     [DllImport("kernel32.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe void InitializeCriticalSection(_RTL_CRITICAL_SECTION* p0);
+    public static extern unsafe void InitializeCriticalSection(_RTL_CRITICAL_SECTION* criticalSection);
     [DllImport("kernel32.dll")]
     [MethodImpl(MethodImplOptions.Unmanaged | MethodImplOptions.PreserveSig)]
     [SuppressUnmanagedCodeSecurity]
-    public static extern unsafe void* CreateEventA(_SECURITY_ATTRIBUTES* p0, int p1, int p2, sbyte* p3);
+    public static extern unsafe void* CreateEventA(_SECURITY_ATTRIBUTES* eventAttributes, int manualReset, int initialState, sbyte* name);
 
     /// <summary>
     /// Sums every byte except the last two, which are presumably where the checksum itself lives.
