@@ -113,29 +113,11 @@ internal partial class Module
     /// </summary>
     public static unsafe ushort CheckSum(byte* buffer, uint size)
     {
-        uint remaining;
-        ushort result;
-        ushort sum;
-
-        if (size > 2)
-        {
-            // Example: size 6 sums bytes 0..3; bytes 4 and 5 are excluded.
-            remaining = size - 2;
-            sum = 0;
-            do
-            {
-                sum = (ushort)(*buffer + sum);
-                ++buffer;
-                --remaining;
-            }
-            while (remaining > 0);
-            result = sum;
-        }
-        else
-        {
-            result = 0;
-        }
-        return result;
+        ushort sum = 0;
+        // Example: size 6 sums bytes 0..3; bytes 4 and 5 are excluded.
+        for (uint i = 0; i + 2 < size; ++i)
+            sum += buffer[i];
+        return sum;
     }
 
 
@@ -178,15 +160,13 @@ internal partial class Module
 
 
     /// <summary>
-    /// Copies at most Len bytes. As with strncpy, Dest is not null-terminated when Scr is Len
+    /// Copies at most Len bytes. As with strncpy, Dest is not null-terminated when Src is Len
     /// characters or longer. The temporary ANSI copy is freed after the copy.
     /// </summary>
-    public static unsafe void Stringcpy(sbyte* Dest, string Scr, int Len)
+    public static unsafe void Stringcpy(sbyte* Dest, string Src, int Len)
     {
-        string src = Scr;
-        IntPtr ipsrc = Marshal.StringToHGlobalAnsi(src);
-        sbyte* p_src = (sbyte*)ipsrc.ToPointer();
-        strncpy(Dest, p_src, (uint)Len);
+        IntPtr ipsrc = Marshal.StringToHGlobalAnsi(Src);
+        strncpy(Dest, (sbyte*)ipsrc, (uint)Len);
         Marshal.FreeHGlobal(ipsrc);
     }
 
@@ -196,16 +176,10 @@ internal partial class Module
     [return: MarshalAs(UnmanagedType.U1)]
     public static unsafe bool memclrtst(void* buffer, int size)
     {
-        bool result;
-        int i;
-
-        for (i = 0; i < size && *((sbyte*)buffer + i) == 0; ++i)
-        {
-        }
-        result = true;
-        if (i < size)
-            result = false;
-        return result;
+        for (int i = 0; i < size; ++i)
+            if (((sbyte*)buffer)[i] != 0)
+                return false;
+        return true;
     }
 
     /// <summary>
@@ -215,16 +189,12 @@ internal partial class Module
     /// </summary>
     public static unsafe void VCKMotorThread(void* state)
     {
-        if (m_DoMotor)
+        while (m_DoMotor)
         {
-            do
-            {
-                VCKMotor();
-                if (!m_DoMotor)
-                    break;
-                Sleep(100u);
-            }
-            while (m_DoMotor);
+            VCKMotor();
+            if (!m_DoMotor)
+                break;
+            Sleep(100u);
         }
         SetEvent(m_FinishEvent);
     }
@@ -248,9 +218,9 @@ internal partial class Module
     /// </summary>
     public static sbyte VckDirToDsfDir(sbyte dir)
     {
-        if (dir == 0) return 72;
-        if (dir == 1) return 86;
-        return dir == 2 ? (sbyte)65 : (sbyte)0;
+        if (dir == 0) return (sbyte)'H';
+        if (dir == 1) return (sbyte)'V';
+        return dir == 2 ? (sbyte)'A' : (sbyte)0;
     }
 
 
@@ -262,41 +232,13 @@ internal partial class Module
     [return: MarshalAs(UnmanagedType.U1)]
     public static unsafe bool VckSrvAnlDescargar(strRegistroAnalisis* ra, uint MaxSize)
     {
-        bool result;
-        int finite;
-
-        if (ra->f_Lpuntos == 0)
+        if (ra->f_Lpuntos == 0 || ra->f_MP_LM > 1 || (ushort)ra->f_NPuntos == 0)
             return false;
-
-        switch (ra->f_MP_LM)
-        {
-            case 0:
-            case 1:
-                if ((ushort)ra->f_NPuntos == 0)
-                {
-                    result = false;
-                }
-                else
-                {
-                    // Only the low 24 bits of f_LHPunto count, and each point takes 3 bytes.
-                    // Example: 0x000100 plus 3 * 100 points gives 556 bytes, compared against
-                    // MaxSize.
-                    if ((uint)(ra->f_LHPunto & 0xFFFFFF) + 3u * (ushort)ra->f_NPuntos > MaxSize)
-                    {
-                        result = false;
-                    }
-                    else
-                    {
-                        if (_finite(ra->f_VOffset) != 0)
-                            finite = 1;
-                        else
-                            finite = 0;
-                        result = finite != 0;
-                    }
-                }
-                return result;
-        }
-        return false;
+        // Only the low 24 bits of f_LHPunto count, and each point takes 3 bytes.
+        // Example: 0x000100 plus 3 * 100 points gives 556 bytes, compared against
+        // MaxSize.
+        return (uint)(ra->f_LHPunto & 0xFFFFFF) + 3u * (ushort)ra->f_NPuntos <= MaxSize
+            && _finite(ra->f_VOffset) != 0;
     }
 
     /// <summary>
@@ -308,17 +250,17 @@ internal partial class Module
         if (m_VckSrvFunction == vfCommDL)
         {
             m_VckDLResultado = VCKSrvDownLoadFromFile();
-            Dalnolix.VibraCHECK.Service.VCKService.RaiseOnDLFinish();
+            VCKService.RaiseOnDLFinish();
         }
         else if (m_VckSrvFunction == vfCommUL)
         {
             m_VckULResultado = VCKSrvUpLoadToFile();
-            Dalnolix.VibraCHECK.Service.VCKService.RaiseOnULFinish();
+            VCKService.RaiseOnULFinish();
         }
         else if (m_VckSrvFunction == vfCommULFdr)
         {
             m_VckULFdrResultado = VCKSrvUpLoadFdr();
-            Dalnolix.VibraCHECK.Service.VCKService.RaiseOnULFdrFinish();
+            VCKService.RaiseOnULFdrFinish();
         }
     }
 
@@ -331,31 +273,8 @@ internal partial class Module
     /// </summary>
     public static unsafe void VCKSrvMotorThread(void* state)
     {
-        uint Result;
-        Result = SignalObjectAndWait(m_VckSrvEndEvent, m_VckSrvStrEvent, uint.MaxValue, 0);
-        if (Result == 0) { do
-        {
-            // The same dispatch as VCKSrvMotor. A change to either one needs to be made in both
-            // places.
-            if (m_VckSrvFunction == vfCommDL)
-            {
-                m_VckDLResultado = VCKSrvDownLoadFromFile();
-                Dalnolix.VibraCHECK.Service.VCKService.RaiseOnDLFinish();
-            }
-            else if (m_VckSrvFunction == vfCommUL)
-            {
-                m_VckULResultado = VCKSrvUpLoadToFile();
-                Dalnolix.VibraCHECK.Service.VCKService.RaiseOnULFinish();
-            }
-            else if (m_VckSrvFunction == vfCommULFdr)
-            {
-                m_VckULFdrResultado = VCKSrvUpLoadFdr();
-                Dalnolix.VibraCHECK.Service.VCKService.RaiseOnULFdrFinish();
-            }
-
-        }
-        while (SignalObjectAndWait(m_VckSrvEndEvent, m_VckSrvStrEvent, uint.MaxValue, 0) == 0);
-        }
+        while (SignalObjectAndWait(m_VckSrvEndEvent, m_VckSrvStrEvent, uint.MaxValue, 0) == 0)
+            VCKSrvMotor();
     }
 
     //---------------------------------------------------------------------------
