@@ -6,10 +6,6 @@ namespace Dalnolix.VibraCHECK.Entity
   /// </summary>
   public class VckIdent
    {
-      /// <summary>
-      /// Set nowhere in this class and not exposed by any property.
-      /// </summary>
-      private int m_maxData;        // Número de registros a recuperar
       private  string m_HardwareName;    // Caracteres Hardware Versión
       private int m_HardwareVersion; // Versión Harware
       private  string m_FirmwareName;    // Caracteres Firmware Versión
