@@ -154,14 +154,9 @@ namespace Dalnolix.VibraCHECK.Service
     {
       get
       {
-        System.DateTime F = new System.DateTime();
-        // The device count is taken as whole seconds, shifted by a fixed offset and multiplied by
-        // 10,000,000 ticks per second. For example, m_VckDate = 0 gives 63082281600 * 10^7 =
-        // 630822816000000000 ticks. A value below -63082281600, or one large enough to pass
-        // DateTime.MaxValue, makes the constructor throw ArgumentOutOfRangeException. The result
-        // has DateTimeKind.Unspecified.
-        F = new System.DateTime((Module.m_VckDate + 63082281600L) * 10000000L);
-        return F;
+        // The device counts whole seconds from 2000-01-01 00:00. The result has
+        // DateTimeKind.Unspecified.
+        return new System.DateTime(2000, 1, 1).AddSeconds(Module.m_VckDate);
       }
     }
 
