@@ -139,18 +139,18 @@ Public Class FormUpLoadProgress
             Me.Timer.Stop()
             Me.L_Detalle.Text = "Descarga Terminada"
 
-            ' A result of 1 closes the form without a message. Any other code leaves it open with
-            ' Cerrar and Detalle enabled.
-            If (Dalnolix.VibraCHECK.Service.VCKService.UpLoadResultado() <> 1) Then
+            ' A cancelled upload closes the form without a message. Any other result leaves it open
+            ' with Cerrar and Detalle enabled.
+            If (Dalnolix.VibraCHECK.Service.VCKService.UpLoadResultado() <> EResult.Cancel) Then
 
                 Me.Activate()
 
                 Select Case (Dalnolix.VibraCHECK.Service.VCKService.UpLoadResultado())
-                    Case 4
+                    Case EResult.FileErr
                         MsgBox("No se pudo leer el archivo " & Path.GetFileName(m_FileName), MsgBoxStyle.Information, "Transfer")
-                    Case 2
+                    Case EResult.ComErr
                         MsgBox("No se pudo completar la descarga del VibraCHECK," & vbCrLf & "por problemas en la comunicación", MsgBoxStyle.Critical, "Transfer")
-                    Case 0
+                    Case EResult.OK
                         MsgBox("Se ha descargado el VibraCHECK satisfactoriamente", MsgBoxStyle.Information, "Transfer")
                 End Select
 
@@ -166,12 +166,12 @@ Public Class FormUpLoadProgress
             m_FyHError = False
             Me.Activate()
 
-            Dim Form As Form = New FormFecha
+            Dim Form As New FormFecha
             If Form.ShowDialog = Windows.Forms.DialogResult.OK Then
                 ' Set m_FyHUpLoad before m_FyHEvent.Set(), because the waiting callback reads it
                 ' as soon as it wakes and cancels the upload when it is False.
                 m_FyHUpLoad = True
-                Dalnolix.VibraCHECK.Service.VCKService.UpLoadFdrSetFecha(CType(Form, FormFecha).Fecha)
+                Dalnolix.VibraCHECK.Service.VCKService.UpLoadFdrSetFecha(Form.Fecha)
             Else
                 m_FyHUpLoad = False
             End If
