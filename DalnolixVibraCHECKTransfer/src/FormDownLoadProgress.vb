@@ -100,7 +100,7 @@ Public Class FormDownLoadProgress
                 Case Service.VCKService.EResult.FileErr
                     MsgBox("No se pudo leer el archivo " + IO.Path.GetFileName(m_FileName), MsgBoxStyle.OKOnly Or MsgBoxStyle.Critical, "Transfer")
                 Case Service.VCKService.EResult.ComErr
-                    MsgBox("No se pudo cargar el VibraCHECK," + Chr(13) + Chr(10) + "por problemas en la comunicación", MsgBoxStyle.OKOnly Or MsgBoxStyle.Critical, "Transfer")
+                    MsgBox("No se pudo cargar el VibraCHECK," + vbCrLf + "por problemas en la comunicación", MsgBoxStyle.OKOnly Or MsgBoxStyle.Critical, "Transfer")
                 Case Service.VCKService.EResult.OK
                     MsgBox("VibraCHECK cargado", MsgBoxStyle.OKOnly Or MsgBoxStyle.Information, "Transfer")
             End Select

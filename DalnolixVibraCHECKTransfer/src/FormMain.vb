@@ -36,11 +36,10 @@ Public Class FormMain
         VCKService.Init() 'Iniciar el servicio antes que ninguna operación
 
         'Seteo de los Textos de los botones
-        B_VCK_Cargar.Text = "ENVIAR" & Chr(13) & Chr(10) & "RUTAS"
-        ' Chr(13) & Chr(10) breaks each caption onto two lines of the button.
-        B_VCK_Descargar.Text = "DESCARGAR" & Chr(13) & Chr(10) & "RUTAS"
-        B_VCK_FDR_Borrar.Text = "BORRAR" & Chr(13) & Chr(10) & "MEDICIONES"
-        B_VCK_FDR_Descargar.Text = "DESCARGAR" & Chr(13) & Chr(10) & "MEDICIONES"
+        B_VCK_Cargar.Text = "ENVIAR" & vbCrLf & "RUTAS"
+        B_VCK_Descargar.Text = "DESCARGAR" & vbCrLf & "RUTAS"
+        B_VCK_FDR_Borrar.Text = "BORRAR" & vbCrLf & "MEDICIONES"
+        B_VCK_FDR_Descargar.Text = "DESCARGAR" & vbCrLf & "MEDICIONES"
     End Sub
 
     Private Sub FormMain_Closed(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Closed
@@ -48,7 +47,7 @@ Public Class FormMain
         VCKService.End() 'Cerrado del servicio al terminar
     End Sub
 
-    Private Sub B_Cancelar_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles B_Cerrar.Click
+    Private Sub B_Cerrar_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles B_Cerrar.Click
         Me.Close()
     End Sub
 
@@ -257,8 +256,7 @@ Public Class FormMain
     Private Sub T_Fecha_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles T_Fecha.Tick
         ' The device time is shown converted to the computer's local time zone.
         Dim tmpFecha As Date = VCKService.Fecha.ToLocalTime
-        ' Chr(13) & Chr(10) splits the date and the time onto two lines of the label.
-        L_Fecha.Text = tmpFecha.ToShortDateString & Chr(13) & Chr(10) & tmpFecha.ToLongTimeString
+        L_Fecha.Text = tmpFecha.ToShortDateString & vbCrLf & tmpFecha.ToLongTimeString
     End Sub
 
     Private Function VersionCheck() As Boolean
@@ -267,7 +265,7 @@ Public Class FormMain
             Return True
         ElseIf m_VckId.FirmwareVersion >= 30 Then
             MsgBox( _
-            "Esta opción no esta disponible para la versión de firmware que actualmente tiene el VibraCHECK." & Chr(13) & Chr(10) & _
+            "Esta opción no esta disponible para la versión de firmware que actualmente tiene el VibraCHECK." & vbCrLf & _
             "Actualice el firmware utilizando el VibraCHEK Update y vuelva a intentarlo.", _
             MsgBoxStyle.Exclamation Or MsgBoxStyle.OkOnly, "Transfer")
         Else
