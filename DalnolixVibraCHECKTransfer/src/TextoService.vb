@@ -5,8 +5,7 @@ Public Class TextoService
         If Value < 100000 Then Return Value.ToString
         Dim prefijo, sufijo As Integer
         sufijo = Value Mod 100000
-        ' Subtracting the suffix first makes the division exact, so CInt never rounds.
-        prefijo = CInt((Value - sufijo) / 100000)
+        prefijo = Value \ 100000
         Return prefijo.ToString("D4") & "-" & sufijo.ToString("D5")
     End Function
 
