@@ -18,12 +18,12 @@ Public Class FormUpLoadFdrProgress
 
     Private Sub FormUpLoadFdrProgress_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Handles a las Callback del Service
-        AddHandler service.VCKService.OnULFdrFechayHoraError, AddressOf VCKService_OnULFdrFechayHoraError
-        AddHandler service.VCKService.OnULFdrProgress, AddressOf VCKService_OnULFdrProgress
-        AddHandler service.VCKService.OnULFdrAnalisisInit, AddressOf VCKService_OnULFdrAnalisisInit
-        AddHandler service.VCKService.OnULFdrTendenciasInit, AddressOf VCKService_OnULFdrTendenciasInit
-        AddHandler service.VCKService.OnULFdrOdsInit, AddressOf VCKService_OnULFdrOdsInit
-        AddHandler service.VCKService.OnULFdrFinish, AddressOf VCKService_OnULFdrFinish
+        AddHandler VCKService.OnULFdrFechayHoraError, AddressOf VCKService_OnULFdrFechayHoraError
+        AddHandler VCKService.OnULFdrProgress, AddressOf VCKService_OnULFdrProgress
+        AddHandler VCKService.OnULFdrAnalisisInit, AddressOf VCKService_OnULFdrAnalisisInit
+        AddHandler VCKService.OnULFdrTendenciasInit, AddressOf VCKService_OnULFdrTendenciasInit
+        AddHandler VCKService.OnULFdrOdsInit, AddressOf VCKService_OnULFdrOdsInit
+        AddHandler VCKService.OnULFdrFinish, AddressOf VCKService_OnULFdrFinish
         Show()
 
         Dim Result As Boolean = False
@@ -53,12 +53,12 @@ Public Class FormUpLoadFdrProgress
         Timer.Stop()
 
         'Remueve los Handles a las Callback del Service
-        RemoveHandler service.VCKService.OnULFdrFechayHoraError, AddressOf VCKService_OnULFdrFechayHoraError
-        RemoveHandler service.VCKService.OnULFdrProgress, AddressOf VCKService_OnULFdrProgress
-        RemoveHandler service.VCKService.OnULFdrAnalisisInit, AddressOf VCKService_OnULFdrAnalisisInit
-        RemoveHandler service.VCKService.OnULFdrTendenciasInit, AddressOf VCKService_OnULFdrTendenciasInit
-        RemoveHandler service.VCKService.OnULFdrOdsInit, AddressOf VCKService_OnULFdrOdsInit
-        RemoveHandler service.VCKService.OnULFdrFinish, AddressOf VCKService_OnULFdrFinish
+        RemoveHandler VCKService.OnULFdrFechayHoraError, AddressOf VCKService_OnULFdrFechayHoraError
+        RemoveHandler VCKService.OnULFdrProgress, AddressOf VCKService_OnULFdrProgress
+        RemoveHandler VCKService.OnULFdrAnalisisInit, AddressOf VCKService_OnULFdrAnalisisInit
+        RemoveHandler VCKService.OnULFdrTendenciasInit, AddressOf VCKService_OnULFdrTendenciasInit
+        RemoveHandler VCKService.OnULFdrOdsInit, AddressOf VCKService_OnULFdrOdsInit
+        RemoveHandler VCKService.OnULFdrFinish, AddressOf VCKService_OnULFdrFinish
 
     End Sub
 
