@@ -109,12 +109,10 @@ Public Class FormUpLoadFdrProgress
                 Select Case VCKService.UpLoadFdrResultado()
                     Case VCKService.EResult.VersionErr
                         MsgBox("Instale la última versión del Transfer para poder descargar el VibraCHECK", MsgBoxStyle.Critical, "Transfer")
-                        Exit Select
 
                     Case VCKService.EResult.ComErr
                         MsgBox("No se pudo completar la descarga del VibraCHECK," & vbNewLine & _
                                "por problemas en la comunicación", MsgBoxStyle.Critical, "Transfer")
-                        Exit Select
 
                     Case VCKService.EResult.OK
                         If VCKService.UpLoadFdrErrorCount = 0 Then
@@ -140,8 +138,6 @@ Public Class FormUpLoadFdrProgress
                                        "Seleccione una nueva carpeta para realizar la descarga.", MsgBoxStyle.Critical, "Transfer")
                             End If
                         End If
-
-                        Exit Select
                 End Select
 
             End If

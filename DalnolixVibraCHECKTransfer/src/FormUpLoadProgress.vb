@@ -190,8 +190,6 @@ Public Class FormUpLoadProgress
         If (m_Tick >= 1000) Then
             m_Tick -= 1000
             m_Tiempo += 1
-        Else
-            Return
         End If
 
     End Sub
